@@ -89,6 +89,13 @@ Public Class ProgramTests
         Return doc.SelectNodes(xpath).Cast(Of XmlElement)().Select(Function(e) e.GetAttribute(attribute)).Distinct().OrderBy(Function(s) s).ToArray()
     End Function
 
+    ' The saved guide holds these channels and programmes of these channels only.
+    Private Sub AssertOnlyChannels(ParamArray expected As String())
+        Dim doc = Saved("out.xml")
+        Assert.Equal(expected, Ids(doc, "/tv/channel", "id"))
+        Assert.Equal(expected, Ids(doc, "/tv/programme", "channel"))
+    End Sub
+
     Private Const TwoGuides As String = "DOWNLOAD={url}guide1.xml.gz" & vbLf & "DOWNLOAD={url}guide2.xml.gz" & vbLf & "SAVETO=out.xml" & vbLf
 
     <Fact>
@@ -119,17 +126,13 @@ Public Class ProgramTests
     <Fact>
     Public Sub KeepListWinsOverRemoveList()
         Run("CONFIG.txt", TwoGuides, "CHANNELKEEP.txt", "one.example" & vbLf & "three.example", "CHANNELREMOVE.txt", "one.example")
-        Dim doc = Saved("out.xml")
-        Assert.Equal({"one.example", "three.example"}, Ids(doc, "/tv/channel", "id"))
-        Assert.Equal({"one.example", "three.example"}, Ids(doc, "/tv/programme", "channel"))
+        AssertOnlyChannels("one.example", "three.example")
     End Sub
 
     <Fact>
     Public Sub RemoveListTakesOutChannelAndProgrammes()
         Run("CONFIG.txt", TwoGuides, "CHANNELREMOVE.txt", "two.example")
-        Dim doc = Saved("out.xml")
-        Assert.Equal({"one.example", "three.example"}, Ids(doc, "/tv/channel", "id"))
-        Assert.Equal({"one.example", "three.example"}, Ids(doc, "/tv/programme", "channel"))
+        AssertOnlyChannels("one.example", "three.example")
     End Sub
 
     <Fact>
