@@ -59,8 +59,7 @@ Module Module1
             Dim DirInfo As New System.IO.DirectoryInfo(DownloadToLocation)
             For Each fi As IO.FileInfo In DirInfo.GetFiles("*.gz")
                 WriteLog("Extracting file " & DownloadToLocation & fi.Name)
-                Dim current As System.IO.FileInfo = fi
-                Decompress(current)
+                Decompress(fi)
                 WriteLog("OK")
             Next
             WriteLog("Creating header of new xmltv file")
