@@ -76,12 +76,12 @@ Module Module1
             Dim DownloadedProgrammeFiles As New System.IO.DirectoryInfo(DownloadToLocation)
             Dim ProgrammeFiles() As IO.FileInfo = DownloadedProgrammeFiles.GetFiles("*.xml")
             For Each fi As IO.FileInfo In ProgrammeFiles
-                WriteLog("Adding channels from file " & DownloadToLocation & fi.Name.ToString())
+                WriteLog("Adding channels from file " & DownloadToLocation & fi.Name)
                 ' IMPORT DOWNLOADED XML FILE
                 Dim ImportXmlFile As New XmlDocument
                 ' With no resolver, the DOCTYPE's external DTD is not fetched while loading.
                 ImportXmlFile.XmlResolver = Nothing
-                ImportXmlFile.Load(DownloadToLocation & fi.Name.ToString())
+                ImportXmlFile.Load(DownloadToLocation & fi.Name)
                 Dim tvRoot As XmlNode = newxml.SelectSingleNode("/tv")
                 For Each node As XmlNode In ImportXmlFile.SelectNodes("/tv/channel")
                     tvRoot.AppendChild(newxml.ImportNode(node, True))
@@ -90,11 +90,11 @@ Module Module1
             Next
             ' IMPORT ALL PROGRAMME INFO
             For Each fi As IO.FileInfo In ProgrammeFiles
-                WriteLog("Adding programme info from file " & DownloadToLocation & fi.Name.ToString())
+                WriteLog("Adding programme info from file " & DownloadToLocation & fi.Name)
                 ' IMPORT DOWNLOADED XML FILE
                 Dim ImportXmlFile As New XmlDocument
                 ImportXmlFile.XmlResolver = Nothing
-                ImportXmlFile.Load(DownloadToLocation & fi.Name.ToString())
+                ImportXmlFile.Load(DownloadToLocation & fi.Name)
                 Dim tvRoot As XmlNode = newxml.SelectSingleNode("/tv")
                 For Each programme As XmlNode In ImportXmlFile.SelectNodes("/tv/programme")
                     tvRoot.AppendChild(newxml.ImportNode(programme, True))
